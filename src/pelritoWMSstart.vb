@@ -197,6 +197,7 @@ Module pelritoWMSstart
         'read SRID from the config file
         Dim sSRID As String = GetConfigSetting("SRID")
         Dim sPremiumWMS As String = GetConfigSetting("PREMIUMWMS")
+        Dim sWMSServer As String = GetConfigSetting("WMSSERVER")
 
         ' Only the exact text "True" enables premium.
         If sPremiumWMS = "True" Then bPremiumWMS = True
@@ -295,6 +296,9 @@ Module pelritoWMSstart
 
             sSRSCode = "&srs=EPSG:" & sSRID
         End If
+
+        ' A configured server replaces the built-in address of the standard services.
+        If sWMSServer <> "" Then sURL = sURL.Replace("http://203.0.113.10:8080", sWMSServer)
 
         Dim sProjection As String = "jpeg"
 
