@@ -6,7 +6,7 @@ Public Class WmsStandIn
     Implements IDisposable
 
     Public ReadOnly Url As String
-    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath, "norroBex-" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath, "norroBex-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly _requests As New List(Of String)
     Private ReadOnly _server As Process
 

@@ -5,6 +5,8 @@
 ''' </summary>
 Module WmsServer
 
+    Private ReadOnly _font As New Font(FontFamily.GenericSansSerif, 10)
+
     Sub Main(args As String())
         Dim sPort As String = If(args.Length > 0, args(0), "8080")
         Dim listener As New HttpListener
@@ -44,7 +46,7 @@ Module WmsServer
                 For i As Integer = 0 To iWidth + iHeight Step 16
                     g.DrawLine(Pens.Black, i, 0, 0, i)
                 Next
-                g.DrawString(sLayers & vbCrLf & sBBox, New Font(FontFamily.GenericSansSerif, 10), Brushes.White, 4, 4)
+                g.DrawString(sLayers & vbCrLf & sBBox, _font, Brushes.White, 4, 4)
                 ctx.Response.ContentType = If(bPNG, "image/png", "image/jpeg")
                 bmp.Save(ctx.Response.OutputStream, If(bPNG, Imaging.ImageFormat.Png, Imaging.ImageFormat.Jpeg))
             End Using
