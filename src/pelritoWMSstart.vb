@@ -87,7 +87,7 @@ Module pelritoWMSstart
     ''' <summary>
     ''' Rewrites the whole index from every tile in the folder on each call.
     ''' </summary>
-    Private Sub RebuildINX(ByVal sNewFolder As String, ByVal iTileExtentInM As Integer)
+    Private Sub RebuildINX(ByVal sNewFolder As String, ByVal iTileExtentInM As Double)
         'build list of tiles
         Dim sTiles() As String = Directory.GetFiles(sNewFolder, "*.*")
         Dim sIndex As New List(Of String)
@@ -103,12 +103,12 @@ Module pelritoWMSstart
                 Case ".JPG", ".PNG"
                     If GetFileLength(sFile) <= 0 Then Continue For
                     Dim sFieldsOnly As String = Path.GetFileNameWithoutExtension(sFile)
-                    ' Names must be two integers split by a lowercase x; any other text in those
-                    ' fields makes Convert.ToInt32 throw.
+                    ' Names must be two numbers split by a lowercase x; any other text in those
+                    ' fields makes Convert.ToDouble throw.
                     Dim vFiledsOnly() As String = sFieldsOnly.Split("x"c)
                     If vFiledsOnly.Length < 2 Then Continue For
-                    Dim iX As Integer = Convert.ToInt32(vFiledsOnly(0))
-                    Dim iY As Integer = Convert.ToInt32(vFiledsOnly(1))
+                    Dim iX As Double = Convert.ToDouble(vFiledsOnly(0))
+                    Dim iY As Double = Convert.ToDouble(vFiledsOnly(1))
 
                     ' Entry is name, west, north, east, south; e.g. 395000x385000.PNG with extent
                     ' 250 gives "395000x385000.PNG,395000,385250,395250,385000".
@@ -168,8 +168,9 @@ Module pelritoWMSstart
 
         If Not File.Exists(sWMSFile) Then Return ""
 
-        ' The whole file text becomes the URL, so the file must hold only the URL.
-        Dim sWMSURL As String = File.ReadAllText(sWMSFile)
+        ' The whole file text, less leading and trailing spaces and line breaks, becomes the URL,
+        ' so the file must hold only the URL.
+        Dim sWMSURL As String = File.ReadAllText(sWMSFile).Trim
 
         Return sWMSURL
 
@@ -316,13 +317,13 @@ Module pelritoWMSstart
             End If
         End If
 
-        ' Case-sensitive: only an uppercase &FORMAT in the URL stops the default being added; the
-        ' same holds for &SRS.
-        If Not sURL.Contains("&FORMAT") Then
+        ' Not case-sensitive, as WMS parameter names are not: a &FORMAT or &format already in the
+        ' URL stops the default being added; the same holds for &SRS.
+        If Not sURL.ToUpper.Contains("&FORMAT") Then
             sURL = sURL & "&format=image%2F" & sProjection
         End If
 
-        If Not sURL.Contains("&SRS") Then
+        If Not sURL.ToUpper.Contains("&SRS") Then
             sURL = sURL & sSRSCode
         End If
 
@@ -331,6 +332,9 @@ Module pelritoWMSstart
 
         'check if this WMS file is allowed in the mapping on the current level
         If Not OverlayOn(sWMSFolder, sWMSName, iLevel) Then Return 0
+
+        ' Any other SRID sets no tile extent, so there is nothing to fetch.
+        If iOSExtent = 0 Then Return 0
 
         'everything OK to start the download
         '"WMS2-StrategiPlus"
@@ -347,8 +351,8 @@ Module pelritoWMSstart
 
         ' Snaps the south-west corner to whole tiles: centre 395000, 4 x 3750 m gives 387500,
         ' 103.33 tiles, rounded to 386250.
-        Dim iNewX As Integer = Convert.ToInt32(dNewX / iOSExtent) * iOSExtent
-        Dim iNewY As Integer = Convert.ToInt32(dNewY / iOSExtent) * iOSExtent
+        Dim iNewX As Double = Convert.ToInt32(dNewX / iOSExtent) * iOSExtent
+        Dim iNewY As Double = Convert.ToInt32(dNewY / iOSExtent) * iOSExtent
 
         ' Cached tiles only match on the server's grid, so the centre is floored onto that grid
         ' and then stepped back two tiles for a 4 x 4 block.
@@ -375,7 +379,7 @@ Module pelritoWMSstart
 
         Dim iThisX As Integer = 0
         Dim iThisY As Integer = 0
-        Dim iThisOSX As Integer = iNewX
+        Dim iThisOSX As Double = iNewX
         Dim lNow As Long = DateTime.Now.Ticks
         Dim lPrev As Long = DateTime.Now.Ticks
         Dim m_stopWatch As New Stopwatch

@@ -45,10 +45,11 @@ Public Class JobTests
         Dim sReq() As String = RequestsDuring(Sub() h.Run("395000,385000"))
 
         Assert.Empty(h.Tiles("MappingDesktop/WMS1-MasterMap Topo/WMS0"))
-        ' Level 2 is tiled: 256 px PNG, its corner on the cache grid from -84702.619 / -9272.577.
+        ' Level 2 is tiled: 256 px PNG, its corner on the cache grid from -84702.619 / -9272.577,
+        ' stepped by the whole 358.4 m extent.
         Dim sLevel2() As String = h.Tiles("MappingDesktop/WMS2-OpenMapLocal/WMS2")
         Assert.Equal(16, sLevel2.Count(Function(s) s.EndsWith(".PNG")))
-        Assert.Equal("394120x384251.PNG", sLevel2(0))
+        Assert.Contains("395194.981x385325.823.PNG,395194.981,385684.223,395553.381,385325.823", File.ReadAllLines(Path.Combine(h.Daldarix, "MappingDesktop/WMS2-OpenMapLocal/WMS2/Index.INX")))
         Assert.Equal(16, sReq.Count(Function(s) s.Contains("layers=os_vml%3Avml_bd") And s.Contains("width=256")))
         Assert.Equal(16, h.Tiles(VectorMap).Length)
         Assert.Equal(16, h.Tiles("MappingDesktop/WMS4-OpenData StrategiPlus/WMS6").Length)
@@ -58,7 +59,8 @@ Public Class JobTests
     <Fact>
     Public Sub CustomServiceTakesItsUrlFromItsTxtFile()
         Dim h As Home = _srv.NewHome
-        h.Write("MappingDesktop/Name.TXT", _srv.Url & "/wms?request=GetMap&layers=custom&format=image/png")
+        ' Saved with a line break at the end, as editors do.
+        h.Write("MappingDesktop/Name.TXT", _srv.Url & "/wms?request=GetMap&layers=custom&format=image/png" & vbCrLf)
         Dim sReq() As String = RequestsDuring(Sub()
                                                   h.Run("395000,385000,2,Name")
                                                   h.Run("395000,385000,2,Other")
@@ -67,6 +69,7 @@ Public Class JobTests
         Assert.Equal(16, h.Tiles("MappingDesktop/Name/WMS2").Count(Function(s) s.EndsWith(".PNG")))
         Assert.Equal(16, sReq.Count(Function(s) s.Contains("layers=custom") And s.Contains("width=1000")))
         Assert.Equal(16, sReq.Length)
+        Assert.DoesNotContain(sReq, Function(s) s.Contains("%0D%0A"))
         Assert.False(Directory.Exists(Path.Combine(h.Daldarix, "MappingDesktop/Other")))
     End Sub
 
