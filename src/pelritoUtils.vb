@@ -89,7 +89,6 @@ Public Module pelritoUtils
     End Function
 
     Public Sub logtofile(sMsg As String)
-        Directory.CreateDirectory(GetMyDaldarixFolder())
         File.AppendAllText(GetMyDaldarixFolder() & "\k-Log.txt", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & sMsg & Environment.NewLine)
     End Sub
 
