@@ -118,7 +118,7 @@ Module pelritoWMSstart
             End Select
         Next
 
-        File.WriteAllLines(sNewFolder & Convert.ToString("\Index.INX"), sIndex.ToArray)
+        File.WriteAllLines(sNewFolder & "\Index.INX", sIndex.ToArray)
 
     End Sub
 
@@ -170,9 +170,7 @@ Module pelritoWMSstart
 
         ' The whole file text, less leading and trailing spaces and line breaks, becomes the URL,
         ' so the file must hold only the URL.
-        Dim sWMSURL As String = File.ReadAllText(sWMSFile).Trim
-
-        Return sWMSURL
+        Return File.ReadAllText(sWMSFile).Trim
 
     End Function
     ''' <summary>
@@ -357,25 +355,19 @@ Module pelritoWMSstart
         ' Cached tiles only match on the server's grid, so the centre is floored onto that grid
         ' and then stepped back two tiles for a 4 x 4 block.
         If bUsePNGProjection Then
-            dNewX = dCenterX
-            dNewY = dCentreY
-
-            Dim dXDiff As Double = dNewX - -84702.619
-            Dim dYDiff As Double = dNewY - -9272.577
+            Dim dXDiff As Double = dCenterX - -84702.619
+            Dim dYDiff As Double = dCentreY - -9272.577
             Dim dXMult As Double = Math.Floor(dXDiff / iOSExtent)
             Dim dYMult As Double = Math.Floor(dYDiff / iOSExtent)
-            Dim dUpdatedX As Double = (dXMult * iOSExtent) + -84702.619
-            Dim dUpdatedY As Double = (dYMult * iOSExtent) + -9272.577
 
-            dNewX = dUpdatedX
-            dNewY = dUpdatedY
+            dNewX = (dXMult * iOSExtent) + -84702.619
+            dNewY = (dYMult * iOSExtent) + -9272.577
 
             iNewX = dNewX - (Math.Floor(iXYExtent / 2) * iOSExtent)
             iNewY = dNewY - (Math.Floor(iXYExtent / 2) * iOSExtent)
         End If
 
-        Dim sLocalFolder As String = sSaveFolder
-        Directory.CreateDirectory(sLocalFolder)
+        Directory.CreateDirectory(sSaveFolder)
 
         Dim iThisX As Integer = 0
         Dim iThisY As Integer = 0
@@ -397,7 +389,7 @@ Module pelritoWMSstart
             ' suggest.
             For Y As Integer = 0 To iXYExtent - 1
                 ' Named <east>x<north>, the form RebuildINX parses.
-                Dim sCheck As String = sLocalFolder & Convert.ToString("/") & iNewX.ToString & "x" & iNewY.ToString & "." & sFileType.ToUpper
+                Dim sCheck As String = sSaveFolder & "/" & iNewX.ToString & "x" & iNewY.ToString & "." & sFileType.ToUpper
                 Dim sRequest As String = sURL & iNewX.ToString & "," & iNewY.ToString & "," & (iNewX + iOSExtent).ToString & "," & (iNewY + iOSExtent).ToString & "&width=" & iSize.ToString & "&height=" & iSize.ToString
 
                 logtofile("WMS:" & sRequest)
@@ -440,8 +432,6 @@ Module pelritoWMSstart
 
                         ' Counts new downloads, including any that validation then deleted.
                         iThisY = iThisY + 1
-                    Else
-
                     End If
 
                     iThisX = iThisX + 1
