@@ -87,7 +87,7 @@ Module pelritoWMSstart
     ''' <summary>
     ''' Rewrites the whole index from every tile in the folder on each call.
     ''' </summary>
-    Private Sub RebuildINX(ByVal sNewFolder As String, ByVal iTileExtentInM As Double)
+    Private Sub RebuildINX(ByVal sNewFolder As String, ByVal dTileExtentInM As Double)
         'build list of tiles
         Dim sTiles() As String = Directory.GetFiles(sNewFolder, "*.*")
         Dim sIndex As New List(Of String)
@@ -105,14 +105,14 @@ Module pelritoWMSstart
                     Dim sFieldsOnly As String = Path.GetFileNameWithoutExtension(sFile)
                     ' Names must be two numbers split by a lowercase x; any other text in those
                     ' fields makes Convert.ToDouble throw.
-                    Dim vFiledsOnly() As String = sFieldsOnly.Split("x"c)
-                    If vFiledsOnly.Length < 2 Then Continue For
-                    Dim iX As Double = Convert.ToDouble(vFiledsOnly(0))
-                    Dim iY As Double = Convert.ToDouble(vFiledsOnly(1))
+                    Dim vFieldsOnly() As String = sFieldsOnly.Split("x"c)
+                    If vFieldsOnly.Length < 2 Then Continue For
+                    Dim dX As Double = Convert.ToDouble(vFieldsOnly(0))
+                    Dim dY As Double = Convert.ToDouble(vFieldsOnly(1))
 
                     ' Entry is name, west, north, east, south; e.g. 395000x385000.PNG with extent
                     ' 250 gives "395000x385000.PNG,395000,385250,395250,385000".
-                    Dim sNewEntry As String = System.IO.Path.GetFileName(sFile) & "," & iX.ToString & "," & (iY + iTileExtentInM).ToString & "," & (iX + iTileExtentInM).ToString & "," & (iY).ToString
+                    Dim sNewEntry As String = System.IO.Path.GetFileName(sFile) & "," & dX.ToString & "," & (dY + dTileExtentInM).ToString & "," & (dX + dTileExtentInM).ToString & "," & (dY).ToString
 
                     sIndex.Add(sNewEntry)
             End Select
@@ -349,8 +349,8 @@ Module pelritoWMSstart
 
         ' Snaps the south-west corner to whole tiles: centre 395000, 4 x 3750 m gives 387500,
         ' 103.33 tiles, rounded to 386250.
-        Dim iNewX As Double = Convert.ToInt32(dNewX / iOSExtent) * iOSExtent
-        Dim iNewY As Double = Convert.ToInt32(dNewY / iOSExtent) * iOSExtent
+        Dim dTileX As Double = Convert.ToInt32(dNewX / iOSExtent) * iOSExtent
+        Dim dTileY As Double = Convert.ToInt32(dNewY / iOSExtent) * iOSExtent
 
         ' Cached tiles only match on the server's grid, so the centre is floored onto that grid
         ' and then stepped back two tiles for a 4 x 4 block.
@@ -363,15 +363,15 @@ Module pelritoWMSstart
             dNewX = (dXMult * iOSExtent) + -84702.619
             dNewY = (dYMult * iOSExtent) + -9272.577
 
-            iNewX = dNewX - (Math.Floor(iXYExtent / 2) * iOSExtent)
-            iNewY = dNewY - (Math.Floor(iXYExtent / 2) * iOSExtent)
+            dTileX = dNewX - (Math.Floor(iXYExtent / 2) * iOSExtent)
+            dTileY = dNewY - (Math.Floor(iXYExtent / 2) * iOSExtent)
         End If
 
         Directory.CreateDirectory(sSaveFolder)
 
-        Dim iThisX As Integer = 0
-        Dim iThisY As Integer = 0
-        Dim iThisOSX As Double = iNewX
+        Dim iTilesTried As Integer = 0
+        Dim iNewTiles As Integer = 0
+        Dim dRowStartX As Double = dTileX
         Dim lNow As Long = DateTime.Now.Ticks
         Dim lPrev As Long = DateTime.Now.Ticks
         Dim m_stopWatch As New Stopwatch
@@ -382,15 +382,13 @@ Module pelritoWMSstart
         ' Requests go direct, without any system proxy.
         wc.Proxy = Nothing
 
-        For X As Integer = 0 To iXYExtent - 1
-            iNewX = iThisOSX
+        For Y As Integer = 0 To iXYExtent - 1
+            dTileX = dRowStartX
 
-            ' The inner loop steps east and the outer one north, whatever the loop variable names
-            ' suggest.
-            For Y As Integer = 0 To iXYExtent - 1
+            For X As Integer = 0 To iXYExtent - 1
                 ' Named <east>x<north>, the form RebuildINX parses.
-                Dim sCheck As String = sSaveFolder & "/" & iNewX.ToString & "x" & iNewY.ToString & "." & sFileType.ToUpper
-                Dim sRequest As String = sURL & iNewX.ToString & "," & iNewY.ToString & "," & (iNewX + iOSExtent).ToString & "," & (iNewY + iOSExtent).ToString & "&width=" & iSize.ToString & "&height=" & iSize.ToString
+                Dim sCheck As String = sSaveFolder & "/" & dTileX.ToString & "x" & dTileY.ToString & "." & sFileType.ToUpper
+                Dim sRequest As String = sURL & dTileX.ToString & "," & dTileY.ToString & "," & (dTileX + iOSExtent).ToString & "," & (dTileY + iOSExtent).ToString & "&width=" & iSize.ToString & "&height=" & iSize.ToString
 
                 logtofile("WMS:" & sRequest)
 
@@ -431,34 +429,34 @@ Module pelritoWMSstart
                         m_stopWatch.Start()
 
                         ' Counts new downloads, including any that validation then deleted.
-                        iThisY = iThisY + 1
+                        iNewTiles = iNewTiles + 1
                     End If
 
-                    iThisX = iThisX + 1
+                    iTilesTried = iTilesTried + 1
                 Catch ex As System.Exception
                     ' Any file left by a failed request gets the same check, so a short or
                     ' non-image file is removed and requested on the next run.
                     ValidateJPG(sCheck)
-                    iThisX = iThisX + 1
+                    iTilesTried = iTilesTried + 1
                     Console.WriteLine(ex.Message)
                 End Try
 
-                iNewX = iNewX + iOSExtent
+                dTileX = dTileX + iOSExtent
                 iCount = iCount + 1
             Next
 
-            iNewY = iNewY + iOSExtent
+            dTileY = dTileY + iOSExtent
 
         Next
 
         'show last batch of files AFTER all the tiles have been requested
-        If iThisY > 0 Then
+        If iNewTiles > 0 Then
             RebuildINX(sSaveFolder, iOSExtent)
         End If
 
         ' 0 when nothing was configured, the overlay list excludes it, or every tile already
         ' existed.
-        Return iThisY
+        Return iNewTiles
 
     End Function
 
