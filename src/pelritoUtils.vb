@@ -51,11 +51,11 @@ Public Module pelritoUtils
     ''' Waits while open windows keep painting, as no message loop runs for the progress window.
     ''' </summary>
     Public Sub pauseForSecs(dSecs As Double)
-        Dim dEnd As DateTime = DateTime.Now.AddSeconds(dSecs)
+        Dim dtEnd As DateTime = DateTime.Now.AddSeconds(dSecs)
         Do
             Application.DoEvents()
             Threading.Thread.Sleep(10)
-        Loop While DateTime.Now < dEnd
+        Loop While DateTime.Now < dtEnd
     End Sub
 
     Public Function GetFileLength(sFile As String) As Long

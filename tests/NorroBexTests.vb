@@ -1,8 +1,8 @@
 ''' <summary>
-''' One test per job of norroBex.exe, each run as the mapping application runs it, against the
-''' stand-in WMS server.
+''' Tests of norroBex.exe, each run as the mapping application runs it, against the stand-in WMS
+''' server.
 ''' </summary>
-Public Class JobTests
+Public Class NorroBexTests
     Implements IClassFixture(Of WmsStandIn)
 
     Private Const VectorMap As String = "MappingDesktop/WMS3-OpenData VectorMap/WMS4"
